@@ -212,7 +212,7 @@ Public Class Form1
             Application.DoEvents()
         End While
     End Sub
-    Private Sub Button1_Click(sender As Object, e As EventArgs)
+    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         Dim filedialog = New OpenFileDialog
         filedialog.Filter = "|*.txt"
         filedialog.ShowDialog()
