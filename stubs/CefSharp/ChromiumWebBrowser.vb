@@ -123,6 +123,7 @@ Namespace WinForms
                     ElseIf message("method").ToString() = "Page.frameStartedLoading" Then
                         RaiseEvent LoadingStateChanged(Me, New LoadingStateChangedEventArgs With {.IsLoading = True})
                     ElseIf message("method").ToString() = "Page.frameStoppedLoading" Then
+                        ' Not Page.loadEventFired: that of a page left while loading can come after the next Load.
                         RaiseEvent LoadingStateChanged(Me, New LoadingStateChangedEventArgs With {.IsLoading = False})
                     ElseIf message("method").ToString() = "Fetch.requestPaused" Then
                         Dim request = New Uri(message("params")("request")("url").ToString())
