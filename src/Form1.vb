@@ -9,8 +9,9 @@ Public Class Form1
     ''' </summary>
     Private ReadyState As Integer
     Private run As Boolean = False
-    Private shopIndx As Integer
-    Private shopList() As String
+    ' Without a list there is nothing to walk: the index stays below 0.
+    Private shopIndx As Integer = -1
+    Private shopList() As String = {}
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         web = New ChromiumWebBrowser("https://passport.jd.com/new/login.aspx?ReturnUrl=https%3A%2F%2Fwww.jd.com%2F")
@@ -164,10 +165,10 @@ Public Class Form1
         ButtonRun.Enabled = False
         ButtonStop.Enabled = True
 
-        ' A numeric index typed by the user sets the starting point. Other text keeps the current
-        ' one.
+        ' A numeric index typed by the user that lies within the list sets the starting point.
+        ' Other text keeps the current one.
         Dim indx As String = txtIndx.Text
-        If IsNumeric(indx) Then
+        If IsNumeric(indx) AndAlso CDbl(indx) >= 0 AndAlso CDbl(indx) <= shopList.Length - 1 Then
             shopIndx = CType(indx, UInteger)
         End If
         run = True

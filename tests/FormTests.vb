@@ -71,9 +71,11 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub ShownWithoutShopListLeavesIndexEmpty()
+    Public Sub ShownWithoutShopListLeavesIndexEmptyAndRunWalksNothing()
         Open()
         Assert.Equal("", form.txtIndx.Text)
+        form.ButtonRun.PerformClick()
+        Assert.False(File.Exists("D.txt"))
     End Sub
 
     <Fact>
@@ -105,6 +107,21 @@ Public Class FormTests
         Assert.Equal({"https://mall.jd.com/shopBrandMember-12.html,0京豆", "https://mall.jd.com/shopBrandMember-11.html,0京豆"}, File.ReadAllLines("None.txt"))
         Assert.Equal({"12", "14"}, Offering(server, "11", "12", "13", "14"))
         Assert.Equal("0", form.txtIndx.Text)
+    End Sub
+
+    <Fact>
+    Public Sub RunKeepsCurrentIndexWhenTypedOneLiesOutsideList()
+        StartShopServer("51,10京豆")
+        File.WriteAllLines("shopId.txt", {"51"})
+        Open()
+        form.txtIndx.Text = "-1"
+        form.ButtonRun.PerformClick()
+        Assert.Equal({"https://mall.jd.com/shopBrandMember-51.html,10京豆,"}, File.ReadAllLines("D.txt"))
+        form.ButtonStop.PerformClick()
+        ' The walk has ended, so no index is left to walk.
+        form.txtIndx.Text = "1"
+        form.ButtonRun.PerformClick()
+        Assert.Single(File.ReadAllLines("D.txt"))
     End Sub
 
     <Fact>
