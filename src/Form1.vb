@@ -73,7 +73,6 @@ Public Class Form1
 
     Private Function InvokeScript(ByVal js As String) As String
         Try
-            Dim ret As String = ""
             ' The script is wrapped in a function that is called at once, so it can use return to
             ' hand back its value.
             Dim scriptTask As Task(Of JavascriptResponse) = web.GetBrowser().MainFrame.EvaluateScriptAsync("(function() {" + js + "})()", "about:blank")
@@ -82,8 +81,7 @@ Public Class Form1
             If scriptTask.IsFaulted = False Then
                 If scriptTask.Result.Success Then
                     If scriptTask.Result.Result Is Nothing = False Then
-                        ret = scriptTask.Result.Result.ToString()
-                        Return ret
+                        Return scriptTask.Result.Result.ToString()
                     End If
                 End If
             End If
@@ -96,7 +94,7 @@ Public Class Form1
     End Function
     Private Sub JSToolStripMenuItem_Click(sender As Object, e As EventArgs)
         Dim js As String = "var d = document.getElementById('top-user-sign');if(d){return d.innerText;}else{return 'NG';}"
-        Dim re As String = InvokeScript(js)
+        InvokeScript(js)
     End Sub
     Private Sub Form1_Resize(sender As Object, e As EventArgs) Handles Me.Resize
         Panel1.Height = Me.Height
