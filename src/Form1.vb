@@ -218,7 +218,6 @@ Public Class Form1
         Dim path As String = filedialog.FileName
         If path.Length > 0 Then
             Dim lines = System.IO.File.ReadAllLines(path)
-            ReDim shopList(lines.Length)
             shopList = lines
             shopIndx = lines.Length - 1
             txtIndx.Text = shopIndx
