@@ -24,7 +24,7 @@ Partial Class Form1
     Private Sub InitializeComponent()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(Form1))
         Me.Panel1 = New System.Windows.Forms.Panel()
-        Me.Button1 = New System.Windows.Forms.Button()
+        Me.ButtonOpen = New System.Windows.Forms.Button()
         Me.ButtonStop = New System.Windows.Forms.Button()
         Me.ButtonRun = New System.Windows.Forms.Button()
         Me.txtIndx = New System.Windows.Forms.TextBox()
@@ -35,7 +35,7 @@ Partial Class Form1
         'Panel1
         '
         Me.Panel1.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.Panel1.Controls.Add(Me.Button1)
+        Me.Panel1.Controls.Add(Me.ButtonOpen)
         Me.Panel1.Controls.Add(Me.ButtonStop)
         Me.Panel1.Controls.Add(Me.ButtonRun)
         Me.Panel1.Controls.Add(Me.txtIndx)
@@ -45,14 +45,14 @@ Partial Class Form1
         Me.Panel1.Size = New System.Drawing.Size(157, 744)
         Me.Panel1.TabIndex = 0
         '
-        'Button1
+        'ButtonOpen
         '
-        Me.Button1.Location = New System.Drawing.Point(43, 151)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(103, 35)
-        Me.Button1.TabIndex = 3
-        Me.Button1.Text = "打开"
-        Me.Button1.UseVisualStyleBackColor = True
+        Me.ButtonOpen.Location = New System.Drawing.Point(43, 151)
+        Me.ButtonOpen.Name = "ButtonOpen"
+        Me.ButtonOpen.Size = New System.Drawing.Size(103, 35)
+        Me.ButtonOpen.TabIndex = 3
+        Me.ButtonOpen.Text = "打开"
+        Me.ButtonOpen.UseVisualStyleBackColor = True
         '
         'ButtonStop
         '
@@ -104,7 +104,7 @@ Partial Class Form1
     End Sub
 
     Friend WithEvents Panel1 As Panel
-    Friend WithEvents Button1 As Button
+    Friend WithEvents ButtonOpen As Button
     Friend WithEvents ButtonStop As Button
     Friend WithEvents ButtonRun As Button
     Friend WithEvents txtIndx As TextBox

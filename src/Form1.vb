@@ -211,7 +211,7 @@ Public Class Form1
             Application.DoEvents()
         End While
     End Sub
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
+    Private Sub ButtonOpen_Click(sender As Object, e As EventArgs) Handles ButtonOpen.Click
         Dim filedialog = New OpenFileDialog
         filedialog.Filter = "|*.txt"
         filedialog.ShowDialog()
