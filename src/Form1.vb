@@ -167,7 +167,7 @@ Public Class Form1
         ' Other text keeps the current one.
         Dim indx As String = txtIndx.Text
         If IsNumeric(indx) AndAlso CDbl(indx) >= 0 AndAlso CDbl(indx) <= shopList.Length - 1 Then
-            shopIndx = CType(indx, UInteger)
+            shopIndx = CType(indx, Integer)
         End If
         run = True
         main()
